@@ -92,8 +92,8 @@ Public Class SeedSerial    'Note fixed packet length communication protocol
     End Function
 
     Public Function Connect(ByVal Port As String, ByVal Baudrate As Integer) As Integer Implements _SeedSerial.Connect
-        ' Closing first lets Connect be called again with a new port or baud rate.
-        If ComPort.IsOpen Then ComPort.Close()
+        ' Disconnecting first lets Connect be called again with a new port or baud rate.
+        Disconnect()
 
 
         ComPort.PortName = Port
@@ -111,10 +111,30 @@ Public Class SeedSerial    'Note fixed packet length communication protocol
             Return CONNECTION_FAILED
         End Try
 
+        ReDim CommandQueue.Command(CmdQueueLen - 1)
+        For i As Integer = 0 To CmdQueueLen - 1
+            CommandQueue.Command(i) = New SerialCommand(CmdLen)
+        Next
+        CommandQueue.rIdx = 0
+        CommandQueue.wIdx = 0
+        CommandQueue.NrPendingCommands = 0
+        ResponseQueue = Queue.Synchronized(New Queue)
+        cmdThreadCancelRequest = False
+        cmdResThreadCancelRequest = False
+        cmdThread = New Thread(AddressOf CommandManager)
+        cmdResThread = New Thread(AddressOf CommandResponseManager)
+        cmdResThread.Start()
+        cmdThread.Start()
+
         Return CONNECTION_SUCCESS
     End Function
 
     Public Function Disconnect() As Integer Implements _SeedSerial.Disconnect
+        If cmdThread IsNot Nothing Then
+            'CommandManager finishes the pending commands and stops the response thread first
+            cmdThreadCancelRequest = True
+            cmdThread.Join()
+        End If
         If ComPort.IsOpen Then ComPort.Close()
         Return 0
 
@@ -130,10 +150,13 @@ Public Class SeedSerial    'Note fixed packet length communication protocol
     ''' Sends cmdBuf and reads the reply into the same array, so the caller gets the reply in
     ''' cmdBuf and the reply must be as long as the command. There are NrRetries + 1 attempts in
     ''' all, so 0 means one try. After the last failure the port is closed and 1 is returned.
+    ''' With Blocking False the command is queued instead and its reply raised by CommandResponse.
     ''' </summary>
     Public Function SendCommand(ByRef cmdBuf() As Byte, ByVal msTimeout As Integer, ByVal Blocking As Boolean, ByVal IgnoreResponse As Boolean, ByVal NrRetries As Integer) As Integer Implements _SeedSerial.SendCommand
         Dim RetryCounter As Integer = 0
 
+        If Not Blocking Then Return EnqueueCommand(cmdBuf, msTimeout, IgnoreResponse, NrRetries)
+        If WaitQueueEmpty() <> CONNECTION_SUCCESS Then Return COMMAND_TIMEOUT
         ComPort.ReadTimeout = msTimeout
         While True
 
@@ -172,6 +195,28 @@ Public Class SeedSerial    'Note fixed packet length communication protocol
         End While
 
         Return CONNECTION_SUCCESS
+    End Function
+
+    ''' <summary>
+    ''' Puts a command in the ring at wIdx for CommandManager. Fails when CmdQueueLen commands
+    ''' are pending or the port is not open.
+    ''' </summary>
+    Private Function EnqueueCommand(ByVal cmdBuf() As Byte, ByVal msTimeout As Integer, ByVal IgnoreResponse As Boolean, ByVal NrRetries As Integer) As Integer
+        SyncLock QueueLock
+            If CommandQueue.NrPendingCommands >= CmdQueueLen OrElse Not ComPort.IsOpen Then Return COMMAND_ENQUEUE_FAILED
+
+            With CommandQueue.Command(CommandQueue.wIdx)
+                Array.Copy(cmdBuf, .Data, CmdLen)
+                .msTimeout = msTimeout
+                .IgnoreResponse = IgnoreResponse
+                .NrRetries = NrRetries
+            End With
+            CommandQueue.wIdx += 1
+            If CommandQueue.wIdx = CmdQueueLen Then CommandQueue.wIdx = 0
+            Interlocked.Increment(CommandQueue.NrPendingCommands)
+        End SyncLock
+
+        Return COMMAND_SUCCESS
     End Function
 
     ''' <summary>
