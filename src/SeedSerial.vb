@@ -136,7 +136,7 @@ Public Class SeedSerial    'Note fixed packet length communication protocol
             cmdThread.Join()
         End If
         If ComPort.IsOpen Then ComPort.Close()
-        Return 0
+        Return CONNECTION_SUCCESS
 
     End Function
 
@@ -163,13 +163,13 @@ Public Class SeedSerial    'Note fixed packet length communication protocol
             If WriteCommand(cmdBuf) = CONNECTION_SUCCESS Then
                 If ReadCommandResponse(cmdBuf) = CONNECTION_SUCCESS Then
                     'A successful try
-                    Return 0
+                    Return COMMAND_SUCCESS
                 End If
             End If
             RetryCounter += 1
             If RetryCounter > NrRetries Then
                 If ComPort.IsOpen Then ComPort.Close()
-                Return 1
+                Return COMMAND_TIMEOUT
             End If
 
         End While
