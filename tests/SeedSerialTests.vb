@@ -45,7 +45,7 @@ Public Class SeedSerialTests
         Using Device As New Line(True)
             Dim Serial As SeedSerial = Connected(Device, 32)
             For Each Command As Byte() In {New Byte() {1, 2, 3}, New Byte() {10, 0, 254}}
-                Dim cmdBuf() As Byte = CType(Command.Clone(), Byte())
+                Dim cmdBuf() As Byte = Command.Clone()
                 Assert.Equal(0, Serial.SendCommand(cmdBuf, 1000, True, False, 0))
                 Assert.Equal(Command.Select(Function(b) CByte(b + 1)), cmdBuf)
             Next
